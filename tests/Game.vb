@@ -1,0 +1,184 @@
+Imports System.IO
+Imports System.Reflection
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Plays the player's part while the game's own loops wait: each tick of a forms timer runs the next
+''' step, and a step that cannot run yet (its dialog is not open) is tried again on the next tick.
+''' With no step left it closes any dialog or box still open, so no test waits on one.
+''' </summary>
+Friend Class Player
+  Implements IDisposable
+  Private ReadOnly steps As List(Of Action)
+  Private WithEvents clock As New Timer With {.Interval = 60}
+  Private nextStep, tries As Integer
+
+  Public Sub New(ByVal ParamArray actions() As Action)
+    steps = New List(Of Action)(actions)
+    clock.Start()
+  End Sub
+
+  Public ReadOnly Property Done() As Boolean
+    Get
+      Return nextStep = steps.Count
+    End Get
+  End Property
+
+  Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles clock.Tick
+    If Done Then
+      For Each dialog As Form In Dialogs()
+        dialog.Close()
+      Next
+      Return
+    End If
+    Dim k As Integer = nextStep
+    nextStep += 1
+    Try
+      steps(k)()
+    Catch ex As Exception When tries < 50
+      tries += 1
+      nextStep = k
+    End Try
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    clock.Dispose()
+  End Sub
+End Class
+
+''' <summary>
+''' The game as mainAlien joins it: its private fields, read as the module keeps them, and the keys a
+''' player presses on its window.
+''' </summary>
+Friend Module Game
+  Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Static Or BindingFlags.Instance
+
+  Public Function Field(ByVal name As String) As Object
+    Return GetType(mainAlien).GetField(name, Hidden).GetValue(Nothing)
+  End Function
+
+  Public Sub SetField(ByVal name As String, ByVal value As Object)
+    GetType(mainAlien).GetField(name, Hidden).SetValue(Nothing, value)
+  End Sub
+
+  Public Function Window() As frmAlien
+    Return CType(Field("_GameWindow"), frmAlien) ' WithEvents keeps it in _GameWindow
+  End Function
+
+  Public Function Picture() As PictureBox
+    Return CType(Window().Controls("picScreen"), PictureBox)
+  End Function
+
+  Public Function Terra() As clsEarthlingCommand
+    Return CType(Field("ComandoTerrestre"), clsEarthlingCommand)
+  End Function
+
+  Public Function Alieni() As clsAlienCommand
+    Return CType(Field("ComandoAlieno"), clsAlienCommand)
+  End Function
+
+  Public Function Playing(ByVal buffer As String) As Boolean
+    Return Field(buffer).Status.Playing
+  End Function
+
+  Private Sub Raise(ByVal method As String, ByVal args As EventArgs)
+    GetType(Control).GetMethod(method, Hidden).Invoke(Window(), New Object() {args})
+  End Sub
+
+  Public Sub KeyDown(ByVal key As Keys)
+    Raise("OnKeyDown", New KeyEventArgs(key))
+  End Sub
+
+  Public Sub KeyUp(ByVal key As Keys)
+    Raise("OnKeyUp", New KeyEventArgs(key))
+  End Sub
+
+  Public Sub Type(ByVal ch As Char)
+    Raise("OnKeyPress", New KeyPressEventArgs(ch))
+  End Sub
+
+  Public Sub LoseFocus()
+    Raise("OnLostFocus", EventArgs.Empty)
+  End Sub
+
+  ''' <summary>UP again: the keyboard takes a held key once, so the player lets it go first.</summary>
+  Public Sub Fire()
+    KeyUp(Keys.Up)
+    KeyDown(Keys.Up)
+  End Sub
+
+  ''' <summary>IniziaProgramma with the player's steps; by default ESC skips the introduction.</summary>
+  Public Sub StartProgram(ByVal ParamArray steps() As Action)
+    If steps.Length = 0 Then steps = New Action() {Sub() Type(ChrW(27))}
+    Dim previous As frmAlien = Window()
+    Using New Player(steps)
+      IniziaProgramma()
+    End Using
+    If previous IsNot Nothing Then previous.Dispose()
+  End Sub
+
+  ''' <summary>The first level of a new game, as Main starts it.</summary>
+  Public Sub StartGame()
+    StartProgram()
+    IniziaPartita()
+    IniziaSchema()
+  End Sub
+
+  ''' <summary>Game frames until the condition holds, at most max of them.</summary>
+  Public Sub PlayUntil(ByVal condition As Func(Of Boolean), Optional ByVal max As Integer = 60)
+    Dim n As Integer = 0
+    Do Until condition() OrElse n = max
+      EseguiCicloGioco()
+      n += 1
+    Loop
+  End Sub
+
+  Public Function Sprite(ByVal name As String) As Bitmap
+    Return New Bitmap(GetType(frmAlien).Assembly.GetManifestResourceStream("IxvoVo." & name & ".bmp"))
+  End Function
+
+  ''' <summary>A still alien of the given art whose middle is x, with its top at y.</summary>
+  Public Function Alien(ByVal name As String, ByVal x As Integer, ByVal y As Integer) As clsAlienSprite
+    Dim a As New clsAlienSprite(Sprite(name))
+    a.posx = x - a.dimx \ 2
+    a.posy = y
+    Return a
+  End Function
+
+  ''' <summary>Open forms other than the game's window and its configuration dialog.</summary>
+  Public Function Dialogs() As List(Of Form)
+    Return Application.OpenForms.Cast(Of Form).Where(Function(f) TypeOf f IsNot frmAlien AndAlso TypeOf f IsNot MyConfigDialog).ToList()
+  End Function
+
+  ''' <summary>Answers the open box: types the text, if any, and presses OK.</summary>
+  Public Sub Answer(Optional ByVal text As String = Nothing)
+    Dim box As Form = Dialogs().Single()
+    If text IsNot Nothing Then box.Controls.OfType(Of TextBox)().Single().Text = text
+    box.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+  End Sub
+
+  Public ReadOnly ConfigFile As String = Path.Combine(Application.StartupPath, "AlienConfig.xml")
+
+  ''' <summary>
+  ''' Puts the given AlienConfig.xml beside the program (none for Nothing) and makes MyConfig load it
+  ''' again, as at the next start.
+  ''' </summary>
+  Public Sub UseConfig(ByVal xml As String)
+    If xml Is Nothing Then File.Delete(ConfigFile) Else File.WriteAllText(ConfigFile, xml)
+    GetType(MyConfig).GetField("_configSetting", Hidden).SetValue(Nothing, Nothing)
+    GetType(MyConfig).GetField("_currentProfileDict", Hidden).SetValue(Nothing, Nothing)
+  End Sub
+
+  ''' <summary>An AlienConfig.xml in the game's own format; each profile is Name, NumTanks, LastLevel, ShipPerLevel.</summary>
+  Public Function ConfigXml(ByVal current As String, ByVal ParamArray profiles()() As Object) As String
+    Dim items As String = ""
+    For Each p As Object() In profiles
+      items &= String.Format("<Item type=""Dictionary(Of String, Object)""><Name type=""String"">{0}</Name>" &
+        "<NumTanks type=""Integer"">{1}</NumTanks><LastLevel type=""Integer"">{2}</LastLevel>" &
+        "<ShipPerLevel type=""Integer"">{3}</ShipPerLevel></Item>", p)
+    Next
+    Return "<AlienConfig type=""Dictionary(Of String, Object)""><CurrentProfileName type=""String"">" & current &
+      "</CurrentProfileName><Profiles type=""List(Of Object)"">" & items & "</Profiles></AlienConfig>"
+  End Function
+End Module
