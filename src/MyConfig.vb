@@ -923,7 +923,7 @@ ENSURE_DEFAULT_PROFILE:
 
         ' check current profile name. if not found set current to <default>
         If foundCurrentProfile = False Then
-            currentProfileName = DefaultProfile_Name
+            _configSetting.Item(KeyName.CurrentProfileName) = DefaultProfile_Name
         End If
     End Sub
 

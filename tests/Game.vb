@@ -4,46 +4,56 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Plays the player's part while the game's own loops wait: each tick of a forms timer runs the next
-''' step, and a step that cannot run yet (its dialog is not open) is tried again on the next tick.
-''' With no step left it closes any dialog or box still open, so no test waits on one.
+''' Plays the player's part while the game's own loops wait: each tick of a forms timer posts the next
+''' step to the message loop (so a box it opens still sees the ticks that answer it), and a step that
+''' cannot run yet (its dialog is not open) is tried again on the next tick. With no step left it
+''' closes any other window and types ESC, so no test waits on the player.
 ''' </summary>
 Friend Class Player
   Implements IDisposable
   Private ReadOnly steps As List(Of Action)
   Private WithEvents clock As New Timer With {.Interval = 60}
+  Private ReadOnly poster As New Control()
   Private nextStep, tries As Integer
+  Private posted As Boolean
+  Private failure As Exception
 
   Public Sub New(ByVal ParamArray actions() As Action)
     steps = New List(Of Action)(actions)
+    poster.CreateControl()
     clock.Start()
   End Sub
 
-  Public ReadOnly Property Done() As Boolean
-    Get
-      Return nextStep = steps.Count
-    End Get
-  End Property
-
   Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles clock.Tick
-    If Done Then
-      For Each dialog As Form In Dialogs()
-        dialog.Close()
+    If posted Then Return
+    If nextStep = steps.Count Then
+      For Each other As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) TypeOf f IsNot frmAlien).ToList()
+        other.Close()
       Next
+      If Window() IsNot Nothing Then Type(ChrW(27))
       Return
     End If
+    posted = True
+    poster.BeginInvoke(New Action(AddressOf RunStep))
+  End Sub
+
+  Private Sub RunStep()
+    posted = False
     Dim k As Integer = nextStep
     nextStep += 1
     Try
       steps(k)()
-    Catch ex As Exception When tries < 50
+    Catch ex As Exception
+      If tries < 50 Then nextStep = k Else failure = ex
       tries += 1
-      nextStep = k
     End Try
   End Sub
 
+  ''' <summary>Fails the test when a step never could run.</summary>
   Public Sub Dispose() Implements IDisposable.Dispose
     clock.Dispose()
+    poster.Dispose()
+    If failure IsNot Nothing OrElse nextStep < steps.Count Then Throw New InvalidOperationException("The player's step " & nextStep & " did not run.", failure)
   End Sub
 End Class
 
@@ -170,15 +180,20 @@ Friend Module Game
     GetType(MyConfig).GetField("_currentProfileDict", Hidden).SetValue(Nothing, Nothing)
   End Sub
 
-  ''' <summary>An AlienConfig.xml in the game's own format; each profile is Name, NumTanks, LastLevel, ShipPerLevel.</summary>
-  Public Function ConfigXml(ByVal current As String, ByVal ParamArray profiles()() As Object) As String
-    Dim items As String = ""
-    For Each p As Object() In profiles
-      items &= String.Format("<Item type=""Dictionary(Of String, Object)""><Name type=""String"">{0}</Name>" &
-        "<NumTanks type=""Integer"">{1}</NumTanks><LastLevel type=""Integer"">{2}</LastLevel>" &
-        "<ShipPerLevel type=""Integer"">{3}</ShipPerLevel></Item>", p)
-    Next
+  ''' <summary>A profile as AlienConfig.xml holds it; more is added inside it as it stands.</summary>
+  Public Function Profile(ByVal name As String, ByVal tanks As Integer, ByVal levels As Integer, ByVal ships As Integer,
+                          Optional ByVal more As String = "") As String
+    Return String.Format("<Item type=""Dictionary(Of String, Object)""><Name type=""String"">{0}</Name>" &
+      "<NumTanks type=""Integer"">{1}</NumTanks><LastLevel type=""Integer"">{2}</LastLevel>" &
+      "<ShipPerLevel type=""Integer"">{3}</ShipPerLevel>{4}</Item>", Security.SecurityElement.Escape(name), tanks, levels, ships, more)
+  End Function
+
+  Public Function ConfigXml(ByVal current As String, ByVal ParamArray profiles() As String) As String
     Return "<AlienConfig type=""Dictionary(Of String, Object)""><CurrentProfileName type=""String"">" & current &
-      "</CurrentProfileName><Profiles type=""List(Of Object)"">" & items & "</Profiles></AlienConfig>"
+      "</CurrentProfileName><Profiles type=""List(Of Object)"">" & String.Concat(profiles) & "</Profiles></AlienConfig>"
+  End Function
+
+  Public Function ProfileNames() As String()
+    Return MyConfig.RootSettingGetKeyAsList("Profiles").Select(Function(p) MyConfig.UserDictGetKeyAsString(CType(p, Dictionary(Of String, Object)), "Name")).ToArray()
   End Function
 End Module
