@@ -360,6 +360,7 @@ Public Module mainAlien
     ComandoAlieno.PrepareNewLevel()
     VisualizzaPunteggio(ComandoTerrestre, ComandoAlieno, snd)
     GameScreen.Update()
+    PlaySound(snd)
     GameKeyboard.Reset()
   End Sub
   Public Sub EseguiCicloGioco()
@@ -390,6 +391,7 @@ Public Module mainAlien
     ' for the next tick.
     PlaySound(snd1)
     PlaySound(snd)
+    PlaySound(snd2)
     GameTimer.AwaitTick()
     ' A landing ends both the level and the game; the level-end check below still runs in the same
     ' frame.

@@ -131,6 +131,7 @@ Friend Module Game
   ''' <summary>The first level of a new game, as Main starts it.</summary>
   Public Sub StartGame()
     StartProgram()
+    LastLevel = MyConfig.CurrentProfileGetKeyAsInteger("LastLevel")
     IniziaPartita()
     IniziaSchema()
   End Sub
