@@ -68,10 +68,6 @@ Friend Module Game
     Return GetType(mainAlien).GetField(name, Hidden).GetValue(Nothing)
   End Function
 
-  Public Sub SetField(ByVal name As String, ByVal value As Object)
-    GetType(mainAlien).GetField(name, Hidden).SetValue(Nothing, value)
-  End Sub
-
   Public Function Window() As frmAlien
     Return CType(Field("_GameWindow"), frmAlien) ' WithEvents keeps it in _GameWindow
   End Function
