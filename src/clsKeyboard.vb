@@ -51,15 +51,15 @@ Public Class clsKeyboard
 
   Private Sub frmKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles frmKeyboard.KeyDown
     ' avoid too many press syntesis at keyrepeat after keydown intial press
-    If Not keyCodeLock(e.KeyValue) Then
-      keyCodeArray(e.KeyValue) = True
-      keyCodeLock(e.KeyValue) = True
+    If Not keyCodeLock(e.KeyCode) Then
+      keyCodeArray(e.KeyCode) = True
+      keyCodeLock(e.KeyCode) = True
     End If
   End Sub
 
   Private Sub frmKeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles frmKeyboard.KeyUp
-    keyCodeArray(e.KeyValue) = False
-    keyCodeLock(e.KeyValue) = False
+    keyCodeArray(e.KeyCode) = False
+    keyCodeLock(e.KeyCode) = False
   End Sub
 
   ''' <summary>

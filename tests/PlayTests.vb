@@ -19,6 +19,15 @@ Public Class PlayTests
     KeyUp(Keys.Left)
     Assert.True(tank.posx < x)
 
+    ' Keys are taken by their key code: Shift alone raises nothing, and LEFT with Shift held still moves.
+    x = tank.posx
+    KeyDown(Keys.ShiftKey Or Keys.Shift)
+    KeyDown(Keys.Left Or Keys.Shift)
+    EseguiCicloGioco()
+    KeyUp(Keys.Left Or Keys.Shift)
+    KeyUp(Keys.ShiftKey)
+    Assert.True(tank.posx < x)
+
     ' UP fires once per press, from the middle of the tank.
     KeyDown(Keys.Up)
     EseguiCicloGioco()
