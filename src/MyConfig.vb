@@ -94,8 +94,9 @@ Public Class MyConfig
     Private Shared Function LoadConfigFile(ByVal cfgFileName As String) As Boolean
         Dim tr As StreamReader
         Try
-            ' A missing or locked file returns False and raises nothing.
-            tr = New StreamReader(cfgFileName)
+            ' A missing or locked file returns False and raises nothing. The file is read in the
+            ' encoding SaveConfigFile writes it in, unless a byte order mark says otherwise.
+            tr = New StreamReader(cfgFileName, System.Text.Encoding.Default)
         Catch ex As Exception
             Return False
         End Try
@@ -124,13 +125,14 @@ Public Class MyConfig
         Dim xmlElementFromFile As Xml.XmlElement = DirectCast(xmlNodeFromFile, Xml.XmlElement)
         '
         Dim elementName As String = String.Empty
-        _configSetting = GetDictionaryFromXmlElement(xmlElementFromFile, elementName)
+        Dim fileSetting As Dictionary(Of String, Object) = GetDictionaryFromXmlElement(xmlElementFromFile, elementName)
         '
         If Not String.Equals(elementName, MyConfigName, StringComparison.OrdinalIgnoreCase) _
-           OrElse _configSetting Is Nothing OrElse _configSetting.Count = 0 Then
+           OrElse fileSetting Is Nothing OrElse fileSetting.Count = 0 Then
             ' non valid config file, empty or corrupted
             Return False
         Else
+            _configSetting = fileSetting
             Return True
         End If
 
@@ -243,6 +245,7 @@ Public Class MyConfig
         Dim xmlAttr As System.Xml.XmlAttribute = xmlItem.Attributes.GetNamedItem("type")
         ' The element must carry type="Dictionary(Of String, Object)" (any case), otherwise
         ' Nothing is returned.
+        If xmlAttr Is Nothing Then Return Nothing
         If Not String.Equals(xmlAttr.Value, GetCustomTypeNameFromSystemType(GetType(Dictionary(Of String, Object))), StringComparison.OrdinalIgnoreCase) Then Return Nothing
         ' Create dictionary and read childs
         Dim myDict As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -351,6 +354,8 @@ Public Class MyConfig
         myName = xmlItem.Name
         ' Get element attribute
         Dim xmlAttr As System.Xml.XmlAttribute = xmlItem.Attributes.GetNamedItem("type")
+        ' An element without a type is unknown too.
+        If xmlAttr Is Nothing Then Return Nothing
         ' Depending of attribute, read proper value from element
         If String.Equals(xmlAttr.Value, GetCustomTypeNameFromSystemType(GetType(Integer)), StringComparison.OrdinalIgnoreCase) Then
             ' Integer text goes through GetObjectAsDouble, so "12abc" reads as 12, "abc" as 0, and
@@ -761,8 +766,8 @@ Public Class MyConfig
 
     ''' <summary>
     ''' Returns False when the caller should drop the profile. On True, the dictionary may have been
-    ''' changed in place: out-of-range counts are reset and a missing AstrohelpPresent is added as
-    ''' False.
+    ''' changed in place: out-of-range counts are reset, missing counts are added with their default
+    ''' values and a missing AstrohelpPresent is added as False.
     ''' </summary>
     Public Shared Function CheckAndRecoverProfile(ByVal objProfile As Object) As Boolean
         Dim itemValue As Object
@@ -790,7 +795,8 @@ Public Class MyConfig
         ' A whitespace-only name such as "   " rejects the profile.
         If profileName = String.Empty Then Return False
 
-        ' check num of tanks
+        ' check num of tanks; a missing count is added with its default value
+        If profileDict.ContainsKey(KeyName.Profile_NumTanks) = False Then profileDict.Add(KeyName.Profile_NumTanks, DefaultProfile_NumTanks)
         itemValue = profileDict.Item(KeyName.Profile_NumTanks)
         If TypeOf itemValue IsNot Integer Then Return False
         numTanks = CInt(itemValue)
@@ -803,7 +809,8 @@ Public Class MyConfig
         End If
 
         ' check num of levels
-        If profileDict.ContainsKey(KeyName.Profile_LastLevel) Then itemValue = profileDict.Item(KeyName.Profile_LastLevel)
+        If profileDict.ContainsKey(KeyName.Profile_LastLevel) = False Then profileDict.Add(KeyName.Profile_LastLevel, DefaultProfile_LastLevel)
+        itemValue = profileDict.Item(KeyName.Profile_LastLevel)
         If TypeOf itemValue IsNot Integer Then Return False
         numLevel = CInt(itemValue)
         ' For example, LastLevel 250 becomes DefaultProfile_LastLevel (10).
@@ -814,6 +821,7 @@ Public Class MyConfig
         End If
 
         ' check ship per level
+        If profileDict.ContainsKey(KeyName.Profile_ShipPerLevel) = False Then profileDict.Add(KeyName.Profile_ShipPerLevel, DefaultProfile_ShipPerLevel)
         itemValue = profileDict.Item(KeyName.Profile_ShipPerLevel)
         If TypeOf itemValue IsNot Integer Then Return False
         Dim shipPerLevel As Integer = CInt(itemValue)

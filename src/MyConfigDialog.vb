@@ -356,6 +356,8 @@ Public Class MyConfigDialog
             ' name and the list refresh afterwards shows the new one.
             Dim profileDict As Dictionary(Of String, Object) = _
                 MyConfig.GetProfileByName(CType(lstProfili.SelectedItem, String))
+            ' A renamed current profile stays current under its new name.
+            If String.Equals(MyConfig.GetCurrentProfileName, CType(lstProfili.SelectedItem, String), StringComparison.OrdinalIgnoreCase) Then MyConfig.RootSettingSetKey("CurrentProfileName", sName)
 
             profileDict("Name") = sName
             profileDict("NumTanks") = numTanks

@@ -213,6 +213,8 @@ Public Class clsScreen
     y = (Height - sizeH * 2) \ 2
     x = (Width - sizeH * msg.Length * 0.8) \ 2
     grpScreen.DrawString(msg, fnt, fntBrush, x, y)
+    fnt.Dispose()
+    fntBrush.Dispose()
 
     ' e renderizza il graphics buffer sul device di output
     Update()

@@ -94,9 +94,10 @@ Public Class ConfigTests
       Profile("   ", 3, 10, 25),
       Profile("<default>", 9, 9, 9),
       Profile("Text", 3, 10, 25, "<AstrohelpPresent type=""String"">True</AstrohelpPresent>"),
-      "<Item type=""Dictionary(Of String, Object)""><NumTanks type=""Integer"">3</NumTanks></Item>"))
+      "<Item type=""Dictionary(Of String, Object)""><NumTanks type=""Integer"">3</NumTanks></Item>",
+      "<Item type=""Dictionary(Of String, Object)""><Name type=""String"">Old</Name></Item>"))
     For pass As Integer = 1 To 2 ' as loaded, then saved and loaded again
-      Assert.Equal({"<default>", "Good", "Fix"}, ProfileNames())
+      Assert.Equal({"<default>", "Good", "Fix", "Old"}, ProfileNames())
       Assert.Equal("<default>", MyConfig.GetCurrentProfileName())
       Assert.Equal(3, MyConfig.CurrentProfileGetKeyAsInteger("NumTanks"))
       Dim good As Dictionary(Of String, Object) = MyConfig.GetProfileByName("Good")
@@ -105,8 +106,21 @@ Public Class ConfigTests
       Dim fix As Dictionary(Of String, Object) = MyConfig.GetProfileByName("Fix")
       Assert.Equal({3, 10, 25}, {fix("NumTanks"), fix("LastLevel"), fix("ShipPerLevel")})
       Assert.False(CBool(fix("AstrohelpPresent")))
+      Dim old As Dictionary(Of String, Object) = MyConfig.GetProfileByName("Old") ' the counts it lacks take their defaults
+      Assert.Equal({3, 10, 25}, {old("NumTanks"), old("LastLevel"), old("ShipPerLevel")})
       MyConfig.Save()
       UseConfig(File.ReadAllText(ConfigFile))
     Next
+  End Sub
+
+  <Fact()> Public Sub LoadingSkipsElementsWithoutAKnownType()
+    For Each root As String In {"<AlienConfig type=""List(Of Object)"">", "<AlienConfig>"}
+      UseConfig(root & "<CurrentProfileName type=""String"">Anna</CurrentProfileName></AlienConfig>")
+      Assert.Equal({"<default>"}, ProfileNames())
+      Assert.Equal("<default>", MyConfig.GetCurrentProfileName())
+    Next
+    UseConfig(ConfigXml("Anna", Profile("Anna", 5, 2, 3, "<Note>x</Note>")).Replace("</Profiles>", "</Profiles><Note>y</Note>"))
+    Assert.Equal({"<default>", "Anna"}, ProfileNames())
+    Assert.Equal(5, MyConfig.CurrentProfileGetKeyAsInteger("NumTanks"))
   End Sub
 End Class
