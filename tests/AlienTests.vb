@@ -1,4 +1,4 @@
-''' <summary>Job 4, the aliens, and job 5, Astrohelp.</summary>
+''' <summary>The aliens and Astrohelp.</summary>
 Public Class AlienTests
   Implements IDisposable
 

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 2: the profiles, the configuration dialog that F4 opens, and AlienConfig.xml.</summary>
+''' <summary>The profiles, the configuration dialog that F4 opens, and AlienConfig.xml.</summary>
 Public Class ConfigTests
   Implements IDisposable
 

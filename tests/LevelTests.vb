@@ -1,4 +1,4 @@
-''' <summary>Job 6: the end of a level and its bonus, the extra life, and the mothership.</summary>
+''' <summary>The end of a level and its bonus, the extra life, and the mothership.</summary>
 Public Class LevelTests
   Implements IDisposable
 

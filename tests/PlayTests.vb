@@ -1,4 +1,4 @@
-''' <summary>Job 3, playing a level: the keys, the pause and the sprites' collision rules.</summary>
+''' <summary>Playing a level: the keys, the pause and the sprites' collision rules.</summary>
 Public Class PlayTests
 
   Private Shared Function BulletsInFlight() As Integer

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 7: the end of a game and the high-score table in IxvoVo.rec.</summary>
+''' <summary>The end of a game and the high-score table in IxvoVo.rec.</summary>
 Public Class RecordTests
   Implements IDisposable
 

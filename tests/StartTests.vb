@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 1, the start and the introduction, and job 8, the sounds.</summary>
+''' <summary>The start, the introduction and the sounds.</summary>
 Public Class StartTests
 
   <Fact()> Public Sub StartShowsTheIntroductionAndAGameStartsOnIt()
