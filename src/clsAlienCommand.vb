@@ -745,7 +745,7 @@ Public Class clsAlienCommand
                     End If
                     Bullets(i) = Nothing
                 Else
-                    scrGame.BoxFilled(myBullet.posx, myBullet.posy, myBullet.dimx, myBullet.dimy, 14)
+                    scrGame.BoxFilled(myBullet.posx, myBullet.posy, myBullet.dimx, myBullet.dimy, clsScreen.DOSColor.Yellow)
                 End If
             End If
         Next

@@ -343,9 +343,8 @@ Public Class clsEarthlingCommand
       If Astrohelp.isFiring Then
         Dim spa As clsAlienSprite = cmdAlieni.GetMoreDangerousAlienSprite(Tank)
         If spa IsNot Nothing Then
-          ' Colour 13 is magenta.
           scrGame.Line(Astrohelp.GetMidX(), Astrohelp.GetLowY(), _
-                       spa.GetMidX(), spa.GetMidY(), 13)
+                       spa.GetMidX(), spa.GetMidY(), clsScreen.DOSColor.Magenta)
           spa.isExploding = True
         End If
         ' Cleared so the next shot waits for another full gap.

@@ -16,8 +16,8 @@ Public Class clsScreen
   Private penScreen As Pen
   Private brsScreen As Brush
 
-  Private dosBackColor As Integer = 0
-  Private dosForeColor As Integer = 7
+  Private dosBackColor As Integer = DOSColor.Black
+  Private dosForeColor As Integer = DOSColor.Grey
   Public Const HTXT As Integer = 10
   Public Const WTXT As Integer = 8
 
@@ -51,7 +51,7 @@ Public Class clsScreen
     g.Dispose()
 
     ' collega il grafico all'immagine nella quale effettua il disegno
-    grpScreen = grpScreen.FromImage(imgScreen)
+    grpScreen = Graphics.FromImage(imgScreen)
     ' SourceOver keeps transparent sprite pixels from overwriting what is behind them.
     grpScreen.CompositingMode = Drawing2D.CompositingMode.SourceOver
 

@@ -222,11 +222,11 @@ Public Module mainAlien
   End Sub
 
   Public Sub DisegnaSfondo()
-    GameScreen.SetColor(7, 1)
+    GameScreen.SetColor(clsScreen.DOSColor.Grey, clsScreen.DOSColor.DarkBlue)
     GameScreen.Cls()
     ' The ground band fills the bottom GROUNDHEIGHT units of the screen; a Height of 480 puts its
     ' top at 452.
-    GameScreen.BoxFilled(0, GameScreen.Height - GROUNDHEIGHT, GameScreen.Width, GROUNDHEIGHT, 6)
+    GameScreen.BoxFilled(0, GameScreen.Height - GROUNDHEIGHT, GameScreen.Width, GROUNDHEIGHT, clsScreen.DOSColor.Brown)
   End Sub
 
   Enum enumSound
