@@ -447,7 +447,6 @@ Public Class MyConfig
         If obj Is Nothing OrElse TypeOf obj Is System.DBNull Then
             Return String.Empty
         End If
-        Dim myTypeCode As TypeCode = Type.GetTypeCode(obj.GetType)
         Dim myUSCultureInfo As New System.Globalization.CultureInfo("en-US")
         Try
             ' Uses en-US formatting, so 1.5 gives "1.5". Values that cannot be converted give
@@ -459,12 +458,10 @@ Public Class MyConfig
     End Function
 
     Private Shared Function GetObjectAsInteger(ByVal obj As Object) As Integer
-        Dim ret As Integer = 0
         Try
             ' CInt rounds half to even, so 2.5 gives 2 and 3.5 gives 4. A value outside the
             ' Integer range raises OverflowException, and the result is 0.
-            ret = CInt(GetObjectAsDouble(obj))
-            Return ret
+            Return CInt(GetObjectAsDouble(obj))
         Catch ex As Exception
             Return 0
         End Try
@@ -482,10 +479,8 @@ Public Class MyConfig
             Return Val(value)
         End If
 
-        Dim ret As Double = 0
         Try
-            ret = CDbl(System.Convert.ChangeType(obj, GetType(Double)))
-            Return ret
+            Return CDbl(System.Convert.ChangeType(obj, GetType(Double)))
         Catch ex As Exception
             Return 0
         End Try
@@ -495,12 +490,9 @@ Public Class MyConfig
         If obj Is Nothing OrElse TypeOf obj Is System.DBNull Then
             Return False
         End If
-        Dim myTypeCode As TypeCode = Type.GetTypeCode(obj.GetType)
-        Dim ret As Boolean = False
         Try
             ' Conversion errors give False instead of propagating.
-            ret = CBool(System.Convert.ChangeType(obj, GetType(Boolean)))
-            Return ret
+            Return CBool(System.Convert.ChangeType(obj, GetType(Boolean)))
         Catch ex As Exception
             Return False
         End Try

@@ -292,7 +292,7 @@ Public Class clsAlienCommand
                 ' ShipGenerated - ShipDown equalling the number of non-Nothing entries in Ships.
                 ' That holds because a ship leaves the array only when it explodes, which also
                 ' increments ShipDown; landed ships stay in the array.
-                j = CType(Int(Rnd() * (ShipGenerated - ShipDown)), Integer)
+                j = Int(Rnd() * (ShipGenerated - ShipDown))
                 index1 = 0
                 For i = 0 To Ships.Length - 1
                     myShip = Ships(i)
@@ -321,7 +321,7 @@ Public Class clsAlienCommand
             Else
                 ' The offset ranges over 0..dimx-BOMBDIMX-1, so the bomb always starts within the
                 ' boss's width.
-                k = CType(Int(Rnd() * (Astroboss.dimx - BOMBDIMX)), Integer)
+                k = Int(Rnd() * (Astroboss.dimx - BOMBDIMX))
                 index1 = 0
                 For index2 = 0 To Bombs.Length - 1
                     thisBomb = Bombs(index2)
@@ -375,10 +375,10 @@ Public Class clsAlienCommand
 
                     ' Each frame every speed component drifts by -1, 0 or +1 and is clamped to
                     ' +/-8 horizontally and +/-5 vertically. A speed can therefore reach 0.
-                    myCruiser.velx = CType(myCruiser.velx + Int(Rnd() * 3) - 1, Integer)
-                    myCruiser.velx = CType(Math.Max(myCruiser.velx, -MAXCRUISERSPEEDX), Integer)
-                    myCruiser.velx = CType(Math.Min(myCruiser.velx, MAXCRUISERSPEEDX), Integer)
-                    myCruiser.vely = CType(myCruiser.vely + Int(Rnd() * 3) - 1, Integer)
+                    myCruiser.velx = myCruiser.velx + Int(Rnd() * 3) - 1
+                    myCruiser.velx = Math.Max(myCruiser.velx, -MAXCRUISERSPEEDX)
+                    myCruiser.velx = Math.Min(myCruiser.velx, MAXCRUISERSPEEDX)
+                    myCruiser.vely = myCruiser.vely + Int(Rnd() * 3) - 1
                     myCruiser.vely = Math.Max(myCruiser.vely, -MAXCRUISERSPEEDY)
                     myCruiser.vely = Math.Min(myCruiser.vely, MAXCRUISERSPEEDY)
                 Else
@@ -450,7 +450,7 @@ Public Class clsAlienCommand
 
                 ' This picks the k-th live cruiser, which relies on CruiserNum matching the
                 ' non-empty Cruisers slots.
-                k = CType(Int(Rnd() * CruiserNum), Integer)
+                k = Int(Rnd() * CruiserNum)
                 index1 = 0
                 For i = 0 To Cruisers.Length - 1
                     myCruiser = Cruisers(i)
@@ -516,14 +516,14 @@ Public Class clsAlienCommand
             If RaiderGap >= MaxRaiderGap Then
 
                 Raider = New clsAlienSprite(RaiderImage)
-                Raider.posx = CType(Int(Rnd() * (SpaceWidth - Raider.dimx)), Integer)
+                Raider.posx = Int(Rnd() * (SpaceWidth - Raider.dimx))
                 Raider.posy = 0
                 Raider.vely = Math.Min(Level - 1, 4)
                 ' For example, level 3 gives a fall speed of 2 and a spawn gap of 300\2+1 = 151
                 ' frames. Level 4 gives 3 and 101 frames, and level 5 and above gives 4 and 76
                 ' frames. MaxRaiderGap starts at 0, so the first raider appears on the first
                 ' eligible frame.
-                MaxRaiderGap = CType(300 \ Math.Min(Level - 1, 4), Integer) + 1
+                MaxRaiderGap = 300 \ Math.Min(Level - 1, 4) + 1
                 RaiderGap = 0
             End If
         End If

@@ -442,13 +442,9 @@ Public Module mainAlien
   ' Funzioni che riproducono i files WAV
 #Region "Implementazioni sonore con API"
   Public Sub PlaySound(ByVal snd As enumSound)
-    Dim FileName As String
-    Dim Flags As Integer
     Select Case snd
       Case enumSound.SNDNONE : Exit Sub
       Case enumSound.SNDFIRE
-        FileName = "IxvoVo.fire.wav"
-        Flags = SND_ASYNC
         ' A buffer has a single play position, so a repeat while it is playing rewinds it to
         ' restart the effect instead of being ignored.
         If dxFire.Status.Playing Then
@@ -457,40 +453,30 @@ Public Module mainAlien
           dxFire.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
         End If
       Case enumSound.SNDBOMB
-        FileName = "IxvoVo.bomb.wav"
-        Flags = SND_ASYNC
         If dxBomb.Status.Playing Then
           dxBomb.SetCurrentPosition(0)
         Else
           dxBomb.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
         End If
       Case enumSound.SNDSHIELD
-        FileName = "IxvoVo.shield.wav"
-        Flags = SND_ASYNC
         If dxShield.Status.Playing Then
           dxShield.SetCurrentPosition(0)
         Else
           dxShield.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
         End If
       Case enumSound.SNDEXPLODE
-        FileName = "IxvoVo.explode.wav"
-        Flags = SND_ASYNC
         If dxExplode.Status.Playing Then
           dxExplode.SetCurrentPosition(0)
         Else
           dxExplode.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
         End If
       Case enumSound.SNDEXPLODEBOSS
-        FileName = "IxvoVo.ExplodeBoss.wav"
-        Flags = SND_ASYNC
         If dxExplodeBoss.Status.Playing Then
           dxExplodeBoss.SetCurrentPosition(0)
         Else
           dxExplodeBoss.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
         End If
       Case enumSound.SNDASTROHELPBEGIN
-        FileName = "IxvoVo.Astrohelp.wav"
-        Flags = SND_LOOP Or SND_ASYNC
         dxAstrohelp.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Looping)
       Case enumSound.SNDASTROHELPSTOP
         ' Stopping alone leaves the position mid-sound; rewinding makes the next SNDASTROHELPBEGIN
@@ -499,20 +485,12 @@ Public Module mainAlien
         dxAstrohelp.SetCurrentPosition(0)
         Exit Sub
       Case enumSound.SNDDING
-        FileName = "IxvoVo.ding.wav"
-        Flags = SND_SYNC
         dxDing.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
       Case enumSound.SNDTADA
-        FileName = "IxvoVo.tada.wav"
-        Flags = SND_ASYNC
         dxTada.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Default)
       Case enumSound.SNDRIFF
-        FileName = "IxvoVo.riff.wav"
-        Flags = SND_LOOP Or SND_ASYNC
         dxRiff.Play(0, Microsoft.DirectX.DirectSound.BufferPlayFlags.Looping)
       Case enumSound.SNDSTOP
-        FileName = vbNullString
-        Flags = SND_SYNC
         ' SNDSTOP stops only the riff music; the looping Astrohelp sound needs SNDASTROHELPSTOP.
         dxRiff.Stop()
         dxRiff.SetCurrentPosition(0)
