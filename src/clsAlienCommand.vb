@@ -245,9 +245,6 @@ Public Class clsAlienCommand
             Next
 
             ShipGap += 1
-            ' VB precedence binds And tighter than Or, so this reads as (not the boss level, and
-            ' ships still to shoot down) or the boss still alive. When it is false the level is
-            ' ending, and cruisers and the raider fly back up and off the top instead.
             If ShipGenerated < ShipPerLevel And ShipGap >= 20 And ShipGenerated - ShipDown < 4 And Rnd() >= 0.9 Then
                 For i = 0 To Ships.Length - 1
                     myShip = Ships(i)
@@ -364,6 +361,10 @@ Public Class clsAlienCommand
                     ' vertical bounce below does the same between 0 and MAXCRUISERLINE.
                     myCruiser.posx += myCruiser.velx + myCruiser.velx
                 End If
+                ' VB precedence binds And tighter than Or, so this reads as (not the boss level,
+                ' and ships still to shoot down) or the boss still alive. When it is false the
+                ' level is ending, and cruisers and the raider fly back up and off the top
+                ' instead.
                 If Level <> AstrobossLevel And ShipDown < ShipPerLevel _
                     Or Not IsNothing(Astroboss) Then
 

@@ -303,7 +303,7 @@ Public Class clsEarthlingCommand
         lly = Tank.posy + (Tank.dimy - ExplodeImage.Height) \ 2
         scrGame.PutImage(llx, lly, ExplodeImage)
         ' The explosion is drawn for this one frame only, and the life is taken here, once.
-        Tank = Nothing ' erase tank from tankic element
+        Tank = Nothing ' erase tank from static element
         NumTanks = NumTanks - 1
       Else
         ' draw the tank as image of tank
