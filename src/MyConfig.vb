@@ -792,11 +792,11 @@ Public Class MyConfig
         itemValue = profileDict.Item(KeyName.Profile_NumTanks)
         If TypeOf itemValue IsNot Integer Then Return False
         numTanks = CInt(itemValue)
-        ' The valid range is 1 to 100 inclusive. For example, NumTanks 0 or 101 becomes 3, the
-        ' same value as DefaultProfile_NumTanks.
+        ' The valid range is 1 to 100 inclusive. For example, NumTanks 0 or 101 becomes
+        ' DefaultProfile_NumTanks (3).
         If numTanks < 1 Or numTanks > 100 Then
             ' set valid values
-            numTanks = 3
+            numTanks = DefaultProfile_NumTanks
             profileDict.Item(KeyName.Profile_NumTanks) = numTanks
         End If
 

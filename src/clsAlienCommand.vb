@@ -245,7 +245,7 @@ Public Class clsAlienCommand
             Next
 
             ShipGap += 1
-            If ShipGenerated < ShipPerLevel And ShipGap >= 20 And ShipGenerated - ShipDown < 4 And Rnd() >= 0.9 Then
+            If ShipGenerated < ShipPerLevel And ShipGap >= MINSHIPGAP And ShipGenerated - ShipDown < MAXSHIPNUM And Rnd() >= 0.9 Then
                 For i = 0 To Ships.Length - 1
                     myShip = Ships(i)
                     If IsNothing(myShip) Then
@@ -401,7 +401,7 @@ Public Class clsAlienCommand
                 Or Not IsNothing(Astroboss)) Then
 
             CruiserGap += 1
-            If CruiserGap >= 20 And CruiserNum < MAXCRUISERNUM And _
+            If CruiserGap >= MINCRUISERGAP And CruiserNum < MAXCRUISERNUM And _
                 Rnd() > 0.9 Then
                 ' Ships, Cruisers, Bullets and Bombs are declared with an upper bound, so they
                 ' hold MAX+1 slots (0..4 here). CruiserNum < MAXCRUISERNUM still caps live
